@@ -122,6 +122,7 @@ Public Class MainWindow
         AddHandler Zenvitor.CommUtilities.Native.Passport.Passport.Instance.OnPassportActivatedStatusChanged, AddressOf OnPassportActivatedStatusChanged
         AddHandler Zenvitor.CommUtilities.Native.Passport.Passport.Instance.OnPassportModalWindowClosed, AddressOf OnPassportModalWindowClosed
         AddHandler Zenvitor.CommUtilities.Native.Passport.Passport.Instance.OnPassportLoginedStatusChanged, AddressOf OnPassportLoginedStatusChanged
+        AddHandler Zenvitor.CommUtilities.Native.Passport.Passport.Instance.OnPassportMessageAvaliable, AddressOf OnPassportMessageAvaliable
 
         m_easy_websocket = New Zenvitor.EasyWebsocket.EasyWebsocket
         For Each port As Integer In Config.WebsocketPorts
