@@ -6,7 +6,7 @@ Public Module ParentApp
 
     Sub Main(args As String())
         Dim self = Process.GetCurrentProcess()
-        StartCore(SignedArgument(New With {.lang = If(args.Length > 0, args(0), "en"), .version = "1.0.0", .ptr = 0, .pid = self.Id,
+        Dim core = StartCore(SignedArgument(New With {.lang = If(args.Length > 0, args(0), "en"), .version = "1.0.0", .ptr = 0, .pid = self.Id,
                                             .port = 0, .name = MainModuleName(self), .caller = If(args.Length > 1, args(1), "")}), Nothing)
         Dim socket = Connect(AddressOf Console.WriteLine)
         If socket Is Nothing Then
@@ -19,6 +19,7 @@ Public Module ParentApp
             line = Console.ReadLine()
         End While
         socket.Close()
+        core.WaitForExit(5000)
     End Sub
 
     ' "arg=<Base64 of the JSON of info>&hash=<MD5 of that and the salt>"
