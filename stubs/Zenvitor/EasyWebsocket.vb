@@ -10,7 +10,7 @@ Namespace EasyWebsocket
             End Get
         End Property
 
-        ' False when the port can't be had. An exception thrown by onMessage goes to onError.
+        ' False when the port can't be had (Start throws). An exception thrown by onMessage goes to onError.
         Public Function StartServer(port As Integer, onConnected As Action(Of Object, EventArgs), onError As Action(Of Object, Exception),
                                     onDisconnected As Action(Of Object, EventArgs), onMessage As Action(Of String, String), onStarted As Action(Of Object, EventArgs)) As Boolean
             Dim server As New WebSocketServer(Net.IPAddress.Loopback, port, False)
@@ -27,7 +27,6 @@ Namespace EasyWebsocket
             Catch ex As Exception
                 Return False
             End Try
-            If Not server.IsListening Then Return False
             m_server = server
             onStarted(Me, EventArgs.Empty)
             Return True
