@@ -293,7 +293,7 @@ Public Class MainWindow
                                   Dim files = Utils.GetJsonValueFromKey(json, {"V", "Files"})
                                   If files IsNot Nothing Then
                                       For Each f As String In files
-                                          Zenvitor.CommUtilities.Native.Feedback.AddLogFile(f)
+                                          If Me.IsInDataFolder(f) Then Zenvitor.CommUtilities.Native.Feedback.AddLogFile(f)
                                       Next
                                   End If
                                   Zenvitor.CommUtilities.Native.Feedback.SubmitFeedback()
@@ -303,6 +303,7 @@ Public Class MainWindow
                               Case "SubmitUserBehaviorData"
                                   Dim file = Utils.GetJsonValueFromKey(CType(value, JObject), "File", "")
                                   Dim delete = Utils.GetJsonValueFromKey(CType(value, JObject), "DeleteAfterSubmit", "0") = "1"
+                                  If Not Me.IsInDataFolder(file) Then Throw New UnauthorizedAccessException("Not in the data folder: " & file)
                                   Zenvitor.CommUtilities.Report.SubmitUserBehaviorData(file, delete)
                                   Dim socket_data = New With {.K = response_key, .V = CObj(Nothing)}
                                   Me.SendMessage(socket_data)
@@ -364,7 +365,7 @@ Public Class MainWindow
                                                                  Me.SetDict(main_dict, "V", stat_dict)
                                                                  Me.SendMessage(New With {.K = response_key, .V = main_dict})
                                                              End Sub
-                                  If plugin.NeedUpdate Then
+                                  If plugin.NeedUpdate AndAlso Me.IsInDataFolder(exe_file) Then
                                       Me.SetDict(stat_dict, "K", "Updating")
                                       Me.SetDict(main_dict, "V", stat_dict)
                                       Me.SendMessage(New With {.K = response_key, .V = main_dict})
@@ -388,6 +389,10 @@ Public Class MainWindow
     End Sub
 
     Private Function GetPluginProcess(fileName As String, args As String, ByRef exception As Exception) As Diagnostics.Process
+        If Not Me.IsInDataFolder(fileName) Then
+            exception = New UnauthorizedAccessException("Not in the data folder: " & fileName)
+            Return Nothing
+        End If
         If Not IO.File.Exists(fileName) Then Return Nothing
         Dim proc As New Process
         Try
@@ -400,6 +405,11 @@ Public Class MainWindow
             exception = ex
         End Try
         Return Nothing
+    End Function
+
+    ' Files that a message names must lie in the data folder, beside the core's log.
+    Private Function IsInDataFolder(file As String) As Boolean
+        Return IO.Path.GetFullPath(file).StartsWith(IO.Path.GetDirectoryName(Config.CoreLogFile) & IO.Path.DirectorySeparatorChar, StringComparison.OrdinalIgnoreCase)
     End Function
 
     Private Sub SetDict(ByRef Dict As Dictionary(Of String, Object), K As String, V As Object)

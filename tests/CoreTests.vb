@@ -123,15 +123,17 @@ Public Class CoreTests
     <Fact>
     Public Sub SubmitUserBehaviorDataQueuesFileForReport()
         Using core As New Core()
-            Dim deleted = core.Data("first.txt"), kept = core.Data("second.txt")
+            Dim deleted = core.Data("first.txt"), kept = core.Data("second.txt"), outside = IO.Path.Combine(core.Home, "outside.txt")
             IO.File.WriteAllText(deleted, "first data")
             IO.File.WriteAllText(kept, "second data")
+            IO.File.WriteAllText(outside, "outside data")
+            core.Send("SubmitUserBehaviorData", New With {.File = outside, .DeleteAfterSubmit = 1})
             core.Send("SubmitUserBehaviorData", New With {.File = deleted, .DeleteAfterSubmit = 1})
             Assert.Equal(JTokenType.Null, core.Receive("ResponseSubmitUserBehaviorData")("V").Type)
             core.Send("SubmitUserBehaviorData", New With {.File = kept, .DeleteAfterSubmit = 0})
             core.Receive("ResponseSubmitUserBehaviorData")
             Assert.False(IO.File.Exists(deleted))
-            Assert.True(IO.File.Exists(kept))
+            Assert.True(IO.File.Exists(kept) AndAlso IO.File.Exists(outside))
             Core.WaitFor(Function() Core.Read(core.Data("Report.txt")).Contains("first data" & vbLf & "second data"))
         End Using
     End Sub
@@ -139,9 +141,10 @@ Public Class CoreTests
     <Fact>
     Public Sub DisplayFeedbackZipsLogsAndFiles()
         Using core As New Core()
-            Dim given = core.Data("given.txt")
+            Dim given = core.Data("given.txt"), outside = IO.Path.Combine(core.Home, "outside.txt")
             IO.File.WriteAllText(given, "given")
-            core.Send("DisplayFeedback", New With {.Topmost = 0, .Files = {given, core.Data("missing.txt")}})
+            IO.File.WriteAllText(outside, "outside")
+            core.Send("DisplayFeedback", New With {.Topmost = 0, .Files = {given, core.Data("missing.txt"), outside}})
             Core.WaitFor(Function() core.Log.Contains("Feedback submitted"))
             Using zip = IO.Compression.ZipFile.OpenRead(IO.Directory.GetFiles(core.Data(""), "*.zip").Single())
                 Assert.Equal({"CommUtilities.log", "Core.log", "given.txt"}, zip.Entries.Select(Function(e) e.Name).OrderBy(Function(n) n, StringComparer.Ordinal))
@@ -163,9 +166,9 @@ Public Class CoreTests
         End Using
     End Sub
 
-    ' A copy of this test program, which stays up when run, as Plugin.exe in a new folder.
-    Private Shared Function InstallPlugin() As String
-        Dim exe = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString("N"), "Plugin.exe")
+    ' A copy of this test program, which stays up when run, as Plugin.exe in a new folder in folder.
+    Private Shared Function InstallPlugin(folder As String) As String
+        Dim exe = IO.Path.Combine(folder, Guid.NewGuid().ToString("N"), "Plugin.exe")
         IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(exe))
         IO.File.Copy(GetType(CoreTests).Assembly.Location, exe)
         Return exe
@@ -186,7 +189,10 @@ Public Class CoreTests
     <Fact>
     Public Sub InstalledPluginIsLaunchedAndEndedWithCore()
         Using core As New Core()
-            Dim plugin = Process.GetProcessById(CInt(Steps(core, InstallPlugin()).Single()("V")("ProcessId")))
+            Dim outside = Steps(core, InstallPlugin(core.Home)).Single()("V")
+            Assert.Equal(0, CInt(outside("ProcessId")))
+            Assert.Contains("Not in the data folder", CStr(outside("Error")))
+            Dim plugin = Process.GetProcessById(CInt(Steps(core, InstallPlugin(core.Data(""))).Single()("V")("ProcessId")))
             Assert.False(plugin.HasExited)
             core.Socket.Close()
             Assert.True(core.Exited())
@@ -197,24 +203,26 @@ Public Class CoreTests
 
     <Fact>
     Public Sub MissingPluginIsDownloadedInstalledAndLaunched()
-        Dim exe = InstallPlugin(), zip = IO.Path.GetDirectoryName(exe) & ".zip"
-        IO.Compression.ZipFile.CreateFromDirectory(IO.Path.GetDirectoryName(exe), zip)
-        Dim bytes = IO.File.ReadAllBytes(zip)
-        IO.Directory.Delete(IO.Path.GetDirectoryName(exe), True)
+        Dim bytes As Byte() = Nothing
         Using core As New Core(settings:=Core.Serve(Function() bytes))
+            Dim exe = InstallPlugin(core.Data("")), zip = IO.Path.GetDirectoryName(exe) & ".zip"
+            IO.Compression.ZipFile.CreateFromDirectory(IO.Path.GetDirectoryName(exe), zip)
+            bytes = IO.File.ReadAllBytes(zip)
+            IO.Directory.Delete(IO.Path.GetDirectoryName(exe), True)
             Dim list = Steps(core, exe)
             Assert.Equal({"Updating", "Requesting", "Downloading", "DownloadCompleted", "Installing", "Launched"}, list.Select(Function(s) CStr(s("K"))))
             Assert.Equal(100, CInt(list(2)("V")("Progress")))
-            Assert.Contains(exe, IO.File.ReadAllText("/proc/" & CInt(list(5)("V")("ProcessId")) & "/cmdline"))
+            Core.WaitFor(Function() IO.File.ReadAllText("/proc/" & CInt(list(5)("V")("ProcessId")) & "/cmdline").Contains(exe)) ' once it has exec'd
         End Using
     End Sub
 
     <Fact>
     Public Sub FailedPluginDownloadIsReported()
         Using core As New Core()
-            Dim list = Steps(core, IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString("N"), "Plugin.exe"))
+            Dim list = Steps(core, core.Data("Plugin.exe"))
             Assert.Equal({"Updating", "Requesting", "Error"}, list.Select(Function(s) CStr(s("K"))))
             Assert.Contains("refused", CStr(list(2)("V")("Error")))
+            Assert.Contains("data folder", CStr(Steps(core, IO.Path.Combine(core.Home, "Plugin.exe")).Single()("V")("Error")))
             core.Send("Foo", Nothing)
             core.Receive("ResponseFoo")
         End Using
