@@ -305,7 +305,7 @@ Public Class MainWindow
                                   Dim delete = Utils.GetJsonValueFromKey(CType(value, JObject), "DeleteAfterSubmit", "0") = "1"
                                   If Not Me.IsInDataFolder(file) Then Throw New UnauthorizedAccessException("Not in the data folder: " & file)
                                   Zenvitor.CommUtilities.Report.SubmitUserBehaviorData(file, delete)
-                                  Dim socket_data = New With {.K = response_key, .V = CObj(Nothing)}
+                                  Dim socket_data = New With {.K = response_key, .V = Nothing}
                                   Me.SendMessage(socket_data)
                               Case "GetSoftwareInfo"
                                   Dim ids = Utils.GetJsonValueFromKey(json, {"V", "IDs"})
@@ -352,7 +352,7 @@ Public Class MainWindow
                                                                   End Sub
                                   AddHandler plugin.OnInstallCompleted, Sub(ss, ee)
                                                                             Dim exce As Exception = Nothing
-                                                                            Dim proc = Me.GetPluginProcess(exe_file, plugin_arg, exce)
+                                                                            Dim proc = Me.StartPluginProcess(exe_file, plugin_arg, exce)
                                                                             Me.SetDict(stat_dict, "K", "Launched")
                                                                             Me.SetDict(stat_dict, "V", New With {.ProcessId = If(proc IsNot Nothing, proc.Id, 0), .Error = If(exce IsNot Nothing, exce.Message, String.Empty)})
                                                                             Me.SetDict(main_dict, "V", stat_dict)
@@ -371,11 +371,11 @@ Public Class MainWindow
                                       Me.SendMessage(New With {.K = response_key, .V = main_dict})
                                       plugin.Update()
                                   Else
-                                      Dim lanuch_exce As Exception = Nothing
-                                      Dim lanuch_proc As Process = Me.GetPluginProcess(exe_file, plugin_arg, lanuch_exce)
+                                      Dim launch_exce As Exception = Nothing
+                                      Dim launch_proc As Process = Me.StartPluginProcess(exe_file, plugin_arg, launch_exce)
                                       Me.SetDict(stat_dict, "K", "Launched")
-                                      Me.SetDict(stat_dict, "V", New With {.ProcessId = If(lanuch_proc IsNot Nothing, lanuch_proc.Id, 0),
-                                                                           .Error = If(lanuch_exce IsNot Nothing, lanuch_exce.Message, String.Empty)})
+                                      Me.SetDict(stat_dict, "V", New With {.ProcessId = If(launch_proc IsNot Nothing, launch_proc.Id, 0),
+                                                                           .Error = If(launch_exce IsNot Nothing, launch_exce.Message, String.Empty)})
                                       Me.SetDict(main_dict, "V", stat_dict)
                                       Me.SendMessage(New With {.K = response_key, .V = main_dict})
                                   End If
@@ -388,7 +388,7 @@ Public Class MainWindow
         End If
     End Sub
 
-    Private Function GetPluginProcess(fileName As String, args As String, ByRef exception As Exception) As Diagnostics.Process
+    Private Function StartPluginProcess(fileName As String, args As String, ByRef exception As Exception) As Diagnostics.Process
         If Not Me.IsInDataFolder(fileName) Then
             exception = New UnauthorizedAccessException("Not in the data folder: " & fileName)
             Return Nothing
